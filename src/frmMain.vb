@@ -28,12 +28,12 @@ Public Class frmMain
         setup()
         GetIsolationExplicit()
         LoadDrivers(str64bitDrivers)
-        i64 = dgvMain.RowCount
+        i64 = oTable.Rows.Count
         status("64-bit drivers: " & i64 & vbTab)
         LoadDrivers(str32bitDrivers)
-        ' RowCount includes the 64-bit rows, so the difference is the 32-bit count. For example,
+        ' The table holds the 64-bit rows too, so the difference is the 32-bit count. For example,
         ' 40 rows after the 64-bit load and 55 after both gives 15.
-        i32 = dgvMain.RowCount - i64
+        i32 = oTable.Rows.Count - i64
         status("  32-bit drivers: " & i32)
         dgvMain.Text = "rows " & oTable.Rows.Count
     End Sub
@@ -250,12 +250,11 @@ Public Class frmMain
         Dim ver As Driver = New Driver
         Dim k As RegistryKey = Registry.LocalMachine.OpenSubKey(strkey)
         ver.DriverName = GetLastName(strkey)
-        ' A missing value becomes "-1". A missing InfPath then reports "Inf Missing From Disk"
-        ' rather than "NO INF Key".
+        ' A missing value becomes "-1", but a missing InfPath becomes "" so it reports "NO INF Key".
         ver.ConfigFile = k.GetValue("Configuration File", "-1")
         ver.URL = k.GetValue("OEM URL", "-1")
         ver.PrintProcessor = k.GetValue("Print Processor", "-1")
-        ver.infpath = k.GetValue("InfPath", "-1")
+        ver.infpath = k.GetValue("InfPath", "")
         ver.DriverVersion = k.GetValue("DriverVersion", "-1")
 
         ver.WinDrvVersion = k.GetValue("Version", "-1")
@@ -305,7 +304,7 @@ Public Class frmMain
 
     Private Sub dgvMain_DoubleClick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles dgvMain.DoubleClick
         Try
-            Dim strInfPath As String = dgvMain.Item("InfPath", dgvMain.CurrentRow.Index).Value
+            Dim strInfPath As String = dgvMain.Item("infpath", dgvMain.CurrentRow.Index).Value
             ' Opens the INF with its associated program only if the file is present.
             If File.Exists(strInfPath) Then
                 System.Diagnostics.Process.Start(strInfPath)
@@ -329,7 +328,7 @@ Public Class frmMain
                 ' An empty or blank filter matches every row, because IndexOf("") is 0.
                 If dgvMain.Item("DriverName", row.Index).Value.ToString.ToLower.IndexOf(Trim(txtbxFilter.Text.ToLower)) <> -1 Then
                     row.Visible = True
-                ElseIf row.Displayed Then
+                Else
                     row.Visible = False
                 End If
             Catch ex As Exception
@@ -399,8 +398,7 @@ Public Class Driver
                     End If
                 End If
             End While
-            ' Written on every read, including after a value was found.
-            My.Forms.frmMain.log("driver: " & Me._DriverName & ", isolation: unknown")
+            If Me._IsolationSupport = "Not Found in INF" Then My.Forms.frmMain.log("driver: " & Me._DriverName & ", isolation: unknown")
             IO.Close()
             IO.Dispose()
             IO = Nothing
