@@ -45,8 +45,12 @@ Public Class FrmMainTests
         form.Show()
     End Sub
 
-    Private Function Row(ByVal arch As String, ByVal name As String) As DataRow
-        Return form.oTable.Select("ProcArch = '" & arch & "' AND DriverName = '" & name & "'")(0)
+    ''' <summary>
+    ''' The given columns of a driver's row, joined by "|".
+    ''' </summary>
+    Private Function Cells(ByVal arch As String, ByVal name As String, ByVal ParamArray columns As String()) As String
+        Dim r As DataRow = form.oTable.Select("ProcArch = '" & arch & "' AND DriverName = '" & name & "'")(0)
+        Return String.Join("|", columns.Select(Function(c) r(c).ToString))
     End Function
 
     <Fact>
@@ -95,29 +99,25 @@ Public Class FrmMainTests
         AddDriver(X64, "bravo")
         AddDriver(X64, "charlie")
         LoadForm()
-        Assert.Equal({alpha, bravo, charlie}, {Row("64-BIT", "alpha")("IsolationInUse"), Row("64-BIT", "bravo")("IsolationInUse"), Row("64-BIT", "charlie")("IsolationInUse")})
+        Assert.Equal({alpha, bravo, charlie}, {"alpha", "bravo", "charlie"}.Select(Function(n) Cells("64-BIT", n, "IsolationInUse")))
     End Sub
 
+    ''' <summary>
+    ''' The INF's DriverIsolation (a line naming it without a value is passed over) and the system
+    ''' default that follows for drivers no group lists; then no InfPath and an INF not on disk.
+    ''' </summary>
     <Fact>
-    Public Sub ReadsIsolationSupportFromInfAndFollowsWithSystemDefault()
+    Public Sub ReadsIsolationSupportFromInf()
         SetGroups("x\\y\\z")
         AddDriver(X64, "yes", inf:="[DriverInfo]" & vbCrLf & "DriverIsolation=2")
         AddDriver(X64, "no", inf:="; DriverIsolation follows" & vbCrLf & "DriverIsolation=0")
         AddDriver(X64, "neither", inf:="[Version]")
-        LoadForm()
-        Assert.Equal({"YES", "Shared - System Default"}, {Row("64-BIT", "yes")("IsolationSupport"), Row("64-BIT", "yes")("IsolationInUse")})
-        Assert.Equal({"No", "None - System Default"}, {Row("64-BIT", "no")("IsolationSupport"), Row("64-BIT", "no")("IsolationInUse")})
-        Assert.Equal({"Not Found in INF", "None - System Default"}, {Row("64-BIT", "neither")("IsolationSupport"), Row("64-BIT", "neither")("IsolationInUse")})
-    End Sub
-
-    <Fact>
-    Public Sub ReportsDriverWithoutInfPathAndInfMissingFromDisk()
-        SetGroups("x\\y\\z")
         AddDriver(X64, "noinf")
         AddDriver(X64, "lost", inf:="")
         LoadForm()
-        Assert.Equal({"Unknown", "NO INF Key"}, {Row("64-BIT", "noinf")("IsolationSupport"), Row("64-BIT", "noinf")("errormsg")})
-        Assert.Equal({"Unknown", "Inf Missing From Disk"}, {Row("64-BIT", "lost")("IsolationSupport"), Row("64-BIT", "lost")("errormsg")})
+        Assert.Equal({"YES|Shared - System Default|", "No|None - System Default|", "Not Found in INF|None - System Default|",
+                      "Unknown|None - System Default|NO INF Key", "Unknown|None - System Default|Inf Missing From Disk"},
+                     {"yes", "no", "neither", "noinf", "lost"}.Select(Function(n) Cells("64-BIT", n, "IsolationSupport", "IsolationInUse", "errormsg")))
     End Sub
 
     <Fact>
@@ -128,8 +128,7 @@ Public Class FrmMainTests
         AddDriver(X64, "bravo", "1.0")
         AddDriver(X86, "bravo", "1.0")
         LoadForm()
-        Assert.Equal("32 ver. not match 64 ver.", Row("32-BIT", "alpha")("errormsg"))
-        Assert.Equal("NO INF Key", Row("32-BIT", "bravo")("errormsg"))
+        Assert.Equal({"32 ver. not match 64 ver.", "NO INF Key"}, {"alpha", "bravo"}.Select(Function(n) Cells("32-BIT", n, "errormsg")))
     End Sub
 
     <Fact>
