@@ -202,7 +202,7 @@ Public Class frmMain
                     Dim prop As PropertyInfo
                     For Each prop In props
                         If prop.CanRead Then
-                            r.Item(prop.Name) = CallByName(drv, prop.Name, CallType.Get)
+                            r.Item(prop.Name) = If(CallByName(drv, prop.Name, CallType.Get), DBNull.Value)
                         End If
                     Next
                     oTable.Rows.Add(r)
@@ -219,6 +219,7 @@ Public Class frmMain
 
         End If
 
+        key.Close()
     End Sub
 
     ''' <summary>
@@ -250,7 +251,8 @@ Public Class frmMain
         Dim ver As Driver = New Driver
         Dim k As RegistryKey = Registry.LocalMachine.OpenSubKey(strkey)
         ver.DriverName = GetLastName(strkey)
-        ' A missing value becomes "-1", but a missing InfPath becomes "" so it reports "NO INF Key".
+        ' A missing value becomes "-1", but a missing InfPath becomes "" so it reports "NO INF Key",
+        ' and a missing DriverDate becomes Nothing, an empty cell of the date column.
         ver.ConfigFile = k.GetValue("Configuration File", "-1")
         ver.URL = k.GetValue("OEM URL", "-1")
         ver.PrintProcessor = k.GetValue("Print Processor", "-1")
@@ -259,7 +261,7 @@ Public Class frmMain
 
         ver.WinDrvVersion = k.GetValue("Version", "-1")
         ver.DataFile = k.GetValue("Data File", "-1")
-        ver.DriverDate = k.GetValue("DriverDate", "-1")
+        ver.DriverDate = k.GetValue("DriverDate", Nothing)
         ver.ProcArch = DriverArch(strkey)
         ' Drivers are keyed by name, so a later driver with the same name replaces the earlier
         ' one.

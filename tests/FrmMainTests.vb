@@ -77,11 +77,12 @@ Public Class FrmMainTests
         AddDriver(X64, "alpha")
         AddDriver(X64, "bravo")
         Registry.LocalMachine.CreateSubKey(X64 & "no version").SetValue("DriverVersion", "1.0")
+        Registry.LocalMachine.CreateSubKey(X64 & "no date").SetValue("Version", 3)
         LoadForm()
         Dim listed = (From r As DataRow In form.oTable.Rows Select CStr(r("ProcArch")) & " " & CStr(r("DriverName"))).ToList
-        Assert.Equal({"64-BIT alpha", "64-BIT bravo"}, listed.Take(2).OrderBy(Function(s) s))
-        Assert.Equal({"32-BIT charlie"}, listed.Skip(2))
-        Assert.Equal("64-bit drivers: 2" & vbTab & "  32-bit drivers: 1", form.Controls("lblStatus").Text)
+        Assert.Equal({"64-BIT alpha", "64-BIT bravo", "64-BIT no date"}, listed.Take(3).OrderBy(Function(s) s))
+        Assert.Equal({"32-BIT charlie"}, listed.Skip(3))
+        Assert.Equal("64-bit drivers: 3" & vbTab & "  32-bit drivers: 1", form.Controls("lblStatus").Text)
     End Sub
 
     ''' <summary>
