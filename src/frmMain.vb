@@ -181,10 +181,8 @@ Public Class frmMain
         If key Is Nothing Then Exit Sub
         If key.GetSubKeyNames.Length > 0 Then
             'most likely folder
-            Dim i As Integer = 0
             For Each skey As String In key.GetSubKeyNames
                 LoadDrivers(strKey & "\" & skey)
-                i += 1
             Next
 
 
