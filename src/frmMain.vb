@@ -292,8 +292,7 @@ Public Class frmMain
     End Function
 
     Public Function GetLastName(ByVal strval As String) As String
-        Dim s As String = strval
-        Dim sarr() As String = s.Split("\")
+        Dim sarr() As String = strval.Split("\")
         Dim t As String = sarr(sarr.Length - 1)
         ' A trailing backslash leaves an empty last element. For example, "a\b\" returns "b".
         If t = "" Then
